@@ -69,13 +69,12 @@ namespace WindowsApplication4.Tests
             File.WriteAllText(file, block.Replace(text, "${1}" + key + "=" + value, 1));
         }
 
+        /// <summary>The build's files, with the empty IBWIN folder, and none that a run left.</summary>
         static void Copy(string from, string to)
         {
-            Directory.CreateDirectory(to);
-            foreach (string dir in Directory.GetDirectories(from, "*", SearchOption.AllDirectories))
-                Directory.CreateDirectory(dir.Replace(from, to));
-            foreach (string file in Directory.GetFiles(from, "*", SearchOption.AllDirectories))
-                File.Copy(file, file.Replace(from, to));
+            Directory.CreateDirectory(Path.Combine(to, "IBWIN"));
+            foreach (string file in Directory.GetFiles(from).Where(f => new[] { ".exe", ".dll", ".so", ".config" }.Contains(Path.GetExtension(f))))
+                File.Copy(file, Path.Combine(to, Path.GetFileName(file)));
         }
 
         static string FindRepo()

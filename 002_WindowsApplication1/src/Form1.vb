@@ -94,8 +94,8 @@ Public Class Form1
                     GetExchangeVersionInfo()
                     exchRST = SetPrivilegeRst()
                     exchRST = LoadExchangeDllRest()
-                    sTempRestorePath = Trim(Trf_ReadProfile(sInstallPath & "IBackup Professional" & sUserPath & "\ExRestStatus.ini", "EXCHRESTORE", "RestTempPath"))
-                    sBackupIniPath = Trim(Trf_ReadProfile(sInstallPath & "IBackup Professional" & sUserPath & "\ExRestStatus.ini", "EXCHRESTORE", "BackupINIFilePath"))
+                    sTempRestorePath = Trim(Trf_ReadProfile(sInstallPath & "ElmeRa Professional" & sUserPath & "\ExRestStatus.ini", "EXCHRESTORE", "RestTempPath"))
+                    sBackupIniPath = Trim(Trf_ReadProfile(sInstallPath & "ElmeRa Professional" & sUserPath & "\ExRestStatus.ini", "EXCHRESTORE", "BackupINIFilePath"))
                     ' Both paths are required. Otherwise no Status is written.
                     If Not Trim(sTempRestorePath) = "" And Not Trim(sBackupIniPath) = "" Then
                         exchspver = Trf_ReadProfile(System.AppDomain.CurrentDomain.BaseDirectory & "\IBWin\ExchSystemPath.ini", "SYSPATH", "ExchVersion")
@@ -110,16 +110,16 @@ Public Class Form1
                             exchRST = ExchangeRestore(sTempRestorePath, sBackupIniPath, exchversion)
                             If exchRST Then
                                 ' Status 1 marks success and 2 marks failure.
-                                WritePrivateProfileString("EXCHRESTORE", "Status", "1", sInstallPath & "IBackup Professional" & sUserPath & "\ExRestStatus.ini")
+                                WritePrivateProfileString("EXCHRESTORE", "Status", "1", sInstallPath & "ElmeRa Professional" & sUserPath & "\ExRestStatus.ini")
                             Else
-                                WritePrivateProfileString("EXCHRESTORE", "Status", "2", sInstallPath & "IBackup Professional" & sUserPath & "\ExRestStatus.ini")
+                                WritePrivateProfileString("EXCHRESTORE", "Status", "2", sInstallPath & "ElmeRa Professional" & sUserPath & "\ExRestStatus.ini")
                             End If
                         Else
                             exchRST = ExchangeRestore(sTempRestorePath, sBackupIniPath, 0)
                             If exchRST Then
-                                WritePrivateProfileString("EXCHRESTORE", "Status", "1", sInstallPath & "IBackup Professional" & sUserPath & "\ExRestStatus.ini")
+                                WritePrivateProfileString("EXCHRESTORE", "Status", "1", sInstallPath & "ElmeRa Professional" & sUserPath & "\ExRestStatus.ini")
                             Else
-                                WritePrivateProfileString("EXCHRESTORE", "Status", "2", sInstallPath & "IBackup Professional" & sUserPath & "\ExRestStatus.ini")
+                                WritePrivateProfileString("EXCHRESTORE", "Status", "2", sInstallPath & "ElmeRa Professional" & sUserPath & "\ExRestStatus.ini")
                             End If
                         End If
                     End If

@@ -242,7 +242,7 @@ ExchBkpReleaseDLLErr:
         Dim tmpStorageGp1() As String
 
         Dim wszServername As String
-        Dim wszAnnotationname As String
+        Dim wszAnnotationname As String = ""
         Dim wszRegisterApps As String
         Dim wszInstancenames As String
         Dim wszDatabasenames As String

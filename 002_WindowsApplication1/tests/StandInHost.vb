@@ -73,13 +73,11 @@ Public NotInheritable Class StandInHost
         Return Nothing
     End Function
 
+    ''' <summary>The build's files, with the empty IBWIN folder, and none that a run left.</summary>
     Private Shared Sub Copy(source As String, target As String)
-        Directory.CreateDirectory(target)
-        For Each folder In Directory.GetDirectories(source, "*", SearchOption.AllDirectories)
-            Directory.CreateDirectory(folder.Replace(source, target))
-        Next
-        For Each file In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
-            System.IO.File.Copy(file, file.Replace(source, target))
+        Directory.CreateDirectory(Path.Combine(target, "IBWIN"))
+        For Each file In Directory.GetFiles(source).Where(Function(f) {".exe", ".dll", ".so", ".config"}.Contains(Path.GetExtension(f)))
+            System.IO.File.Copy(file, Path.Combine(target, Path.GetFileName(file)))
         Next
     End Sub
 

@@ -23,6 +23,13 @@ const char *server_ini(char *buf)
     return is_file(buf) ? buf : NULL;
 }
 
+long long server_version(void)
+{
+    char ini[PATH_LEN], value[64];
+    if (!server_ini(ini) || !ini_get(ini, "Server", "Version", value, sizeof value)) return 0;
+    return atoll(value);
+}
+
 int is_dir(const char *path) { struct stat st; return stat(path, &st) == 0 && S_ISDIR(st.st_mode); }
 int is_file(const char *path) { struct stat st; return stat(path, &st) == 0 && S_ISREG(st.st_mode); }
 
@@ -47,7 +54,8 @@ void map_path(const char *win, char *out)
     out[0] = 0;
     if (raw[0] == '/') strcpy(out, "/");
     int missing = 0;
-    for (p = strtok(raw, "/"); p; p = strtok(NULL, "/")) {
+    char *next;
+    for (p = strtok_r(raw, "/", &next); p; p = strtok_r(NULL, "/", &next)) {
         size_t len = strlen(out);
         if (len && out[len - 1] != '/') strcat(out, "/");
         char try[PATH_LEN];
@@ -234,4 +242,22 @@ int copy_file(const char *from, const char *to)
     fclose(in);
     if (fclose(out) != 0) ok = 0;
     return ok;
+}
+
+int copy_folder(const char *from, const char *to)
+{
+    DIR *d = opendir(from);
+    struct dirent *e;
+    int count = 0;
+    if (!d || !make_dirs(to)) { if (d) closedir(d); return -1; }
+    while ((e = readdir(d))) {
+        char src[PATH_LEN + 256], dst[PATH_LEN + 256];
+        snprintf(src, sizeof src, "%s/%s", from, e->d_name);
+        snprintf(dst, sizeof dst, "%s/%s", to, e->d_name);
+        if (!is_file(src)) continue;
+        if (!copy_file(src, dst)) { count = -1; break; }
+        count++;
+    }
+    closedir(d);
+    return count;
 }

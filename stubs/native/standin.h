@@ -13,6 +13,10 @@ void map_path(const char *win, char *out);
 const char *server_root(void);
 /* The stand-in server's exchange.ini, or NULL when none. */
 const char *server_ini(char *buf);
+/* [Server] Version of the stand-in server: 0 when none is installed. */
+long long server_version(void);
+/* Copies the files of a folder into another, creating it; answers the count or -1. */
+int copy_folder(const char *from, const char *to);
 /* Reads a key; copies the trimmed value and answers 1 when found, else 0. */
 int ini_get(const char *file, const char *section, const char *key, char *out, size_t size);
 /* Adds or replaces a key, creating the file and the section as needed; 0 when it cannot write. */
