@@ -278,7 +278,7 @@ namespace WindowsApplication4
 
                 // Relative path, written under the working directory; it is the file the restore
                 // script runs with exec.
-                StreamWriter vssdiskscript = new StreamWriter("BRABERIX\\vssdisk.cmd");
+                StreamWriter vssdiskscript = new StreamWriter("IBWIN\\vssdisk.cmd");
                 vssdiskscript.Write("START /Wait wscript " + '"' + IBWINPATH + "vss_wait.vbs" + '"');
                 vssdiskscript.Close();
                 Create_waitscript(IBWINPATH);
@@ -406,7 +406,7 @@ namespace WindowsApplication4
                 // IB_150 DAG
                 if (File.Exists(Backuppath + "ib-data.cab"))
                 {
-                    File.Delete("BRABERIX\\ib-data.cab" );
+                    File.Delete("IBWIN\\ib-data.cab" );
 
                 }
 
@@ -529,13 +529,13 @@ namespace WindowsApplication4
 
             string script = "";
 
-            // The relative paths BRABERIX\ib-data.cab and BRABERIX\vssdisk.cmd resolve against the
+            // The relative paths IBWIN\ib-data.cab and IBWIN\vssdisk.cmd resolve against the
             // process working directory, not against Backuppath.
             script = "set context volatile \r\n";
             script += "set verbose on \r\n";
-            script += "load metadata BRABERIX\\ib-data.cab\r\n";
+            script += "load metadata IBWIN\\ib-data.cab\r\n";
             script += "begin restore\r\n";
-            script += "exec BRABERIX\\vssdisk.cmd\r\n";
+            script += "exec IBWIN\\vssdisk.cmd\r\n";
 
             script += "end restore";
             return script;
@@ -609,7 +609,7 @@ namespace WindowsApplication4
                 if (traceamgr.Length<=0)
                 {
                     // When IBDetails.ini names no session file, a new timestamped file is created
-                    // under BRABERIX\Session per call. Because the name includes seconds, separate
+                    // under IBWIN\Session per call. Because the name includes seconds, separate
                     // calls can land in different files.
                     Directory.CreateDirectory(Application.StartupPath + @"\IBWIN\Session\");
                     traceamgr = Application.StartupPath + @"\IBWIN\Session\Schedule " + System.DateTime.Today.ToString("MM-dd-yyyy") + " " + System.DateTime.Now.ToString("HH-mm-ss") + ".txt";
@@ -1775,7 +1775,7 @@ namespace WindowsApplication4
             eseparam = " /mk " + '"' + chkpath + '"';
 
             ProcessStartInfo eseinfo
-                                      = new ProcessStartInfo('"'+esepath+'"', eseparam);
+                                      = new ProcessStartInfo(esepath, eseparam);
             eseinfo.UseShellExecute = false;
             eseinfo.ErrorDialog = false;
             eseinfo.CreateNoWindow = true;
@@ -1811,16 +1811,16 @@ namespace WindowsApplication4
             return checkpoint;
         }
         /// <summary>
-        /// Cancellation is signalled only by the first line of BRABERIX\ExchBackupStatus.txt being
+        /// Cancellation is signalled only by the first line of IBWIN\ExchBackupStatus.txt being
         /// exactly "2". A missing file means no cancel.
         /// </summary>
         public bool Checkforcancel()
         {
             string cancelstatus="";
-            if (File.Exists(Application.StartupPath+"\\BRABERIX\\ExchBackupStatus.txt"))
+            if (File.Exists(Application.StartupPath+"\\IBWIN\\ExchBackupStatus.txt"))
             {
 
-               StreamReader vsscancelstatus = new StreamReader(Application.StartupPath+"\\BRABERIX\\ExchBackupStatus.txt");
+               StreamReader vsscancelstatus = new StreamReader(Application.StartupPath+"\\IBWIN\\ExchBackupStatus.txt");
                 
                  cancelstatus = vsscancelstatus.ReadLine();
                 
@@ -1842,21 +1842,21 @@ namespace WindowsApplication4
             // only traced, so a locked file does not stop the caller.
             try
             {
-                if (File.Exists(Application.StartupPath + "\\BRABERIX\\vss_wait.vbs"))
+                if (File.Exists(Application.StartupPath + "\\IBWIN\\vss_wait.vbs"))
                 {
-                    File.Delete(Application.StartupPath + "\\BRABERIX\\vss_wait.vbs");
+                    File.Delete(Application.StartupPath + "\\IBWIN\\vss_wait.vbs");
                 }
-                if (File.Exists(Application.StartupPath + "\\BRABERIX\\VSS_restore.dsh"))
+                if (File.Exists(Application.StartupPath + "\\IBWIN\\VSS_restore.dsh"))
                 {
-                    File.Delete(Application.StartupPath + "\\BRABERIX\\VSS_restore.dsh");
+                    File.Delete(Application.StartupPath + "\\IBWIN\\VSS_restore.dsh");
                 }
-                if (File.Exists(Application.StartupPath + "\\BRABERIX\\vssdisk.cmd"))
+                if (File.Exists(Application.StartupPath + "\\IBWIN\\vssdisk.cmd"))
                 {
-                    File.Delete(Application.StartupPath + "\\BRABERIX\\vssdisk.cmd");
+                    File.Delete(Application.StartupPath + "\\IBWIN\\vssdisk.cmd");
                 }
-                if (File.Exists(Application.StartupPath + "\\BRABERIX\\VSS_Script.dsh"))
+                if (File.Exists(Application.StartupPath + "\\IBWIN\\VSS_Script.dsh"))
                 {
-                    File.Delete(Application.StartupPath + "\\BRABERIX\\VSS_Script.dsh");
+                    File.Delete(Application.StartupPath + "\\IBWIN\\VSS_Script.dsh");
                 }
                 if (Directory.Exists(Application.StartupPath.ToString().Substring(0, 3) + "IBVSS"))
                 {

@@ -133,11 +133,11 @@ EXPORT int CopyINIFileToBkpSet(const char *dest)
     return copy_file(backup_ini(ini), to);
 }
 
-/* Calls back for each of the database's log files (prefix*.log) and its checkpoint (prefix.chk)
+/* Calls back for each of the database's log files (prefix*.log) and/or its checkpoint (prefix.chk)
    in the folder; answers the count, or -1 when the folder cannot be read. */
 typedef int (*file_fn)(const char *path, const char *name, void *ctx);
 
-static int each_log(const char *folder, const char *prefix, file_fn fn, void *ctx)
+static int each_log(const char *folder, const char *prefix, int logs, int checkpoint, file_fn fn, void *ctx)
 {
     DIR *d = opendir(folder);
     struct dirent *e;
@@ -147,7 +147,7 @@ static int each_log(const char *folder, const char *prefix, file_fn fn, void *ct
     while ((e = readdir(d))) {
         size_t n = strlen(e->d_name);
         if (strncasecmp(e->d_name, prefix, plen) || n < plen + 4) continue;
-        if (strcasecmp(e->d_name + n - 4, ".log") && strcasecmp(e->d_name + plen, ".chk")) continue;
+        if (!(logs && !strcasecmp(e->d_name + n - 4, ".log")) && !(checkpoint && !strcasecmp(e->d_name + plen, ".chk"))) continue;
         char path[PATH_LEN + 256];
         snprintf(path, sizeof path, "%s/%s", folder, e->d_name);
         if (fn(path, e->d_name, ctx)) count++;
@@ -207,14 +207,14 @@ EXPORT long long DoBackup(const char *server, const char *annotation, const char
                 !read_db(ini, name, &d)) return -1;
             if (pass == 0) {
                 add_size(d.edb_path, NULL, &need);
-                if (each_log(d.log_path, d.prefix, add_size, &need) < 0) return -1;
+                if (each_log(d.log_path, d.prefix, 1, 1, add_size, &need) < 0) return -1;
                 continue;
             }
             char to[PATH_LEN * 2], logs[PATH_LEN * 2];
             const char *file = strrchr(d.edb_path, '/');
             snprintf(to, sizeof to, "%s/%s/%s%s", dir, group, name, file);
             snprintf(logs, sizeof logs, "%s/%s/%s/Log Files", dir, group, name);
-            if (!copy_file(d.edb_path, to) || !make_dirs(logs) || each_log(d.log_path, d.prefix, copy_into, logs) < 0)
+            if (!copy_file(d.edb_path, to) || !make_dirs(logs) || each_log(d.log_path, d.prefix, 1, 1, copy_into, logs) < 0)
                 return -1;
             if (!ini_get(backup_ini(bkini), "BACKEDUP Databases", "NODB", value, sizeof value)) strcpy(value, "0");
             snprintf(key, sizeof key, "DB%d", atoi(value) + 1);
@@ -232,4 +232,66 @@ EXPORT long long DoBackup(const char *server, const char *annotation, const char
             (unsigned long long)fs.f_bavail * fs.f_frsize < need) return -3;
     }
     return 0;
+}
+
+/* The VSS backup of Exchange 2010 (Form1.cs), on shadow copies. */
+
+EXPORT int Filexists(const char *path)
+{
+    char file[PATH_LEN];
+    map_path(path, file);
+    return is_file(file);
+}
+
+EXPORT int Directoryexists(const char *path)
+{
+    char dir[PATH_LEN];
+    map_path(path, dir);
+    return is_dir(dir);
+}
+
+/* Copies the EDB to BACKUP\<db>\, where <db> is the last DBn of [BACKEDUP Databases] in
+   BACKUP\ExchBackupINI.ini. */
+EXPORT int DoEdbBackup(long long handle, const uint16_t *edb, const char *backup, int vss)
+{
+    char path[PATH_LEN], from[PATH_LEN], ini[PATH_LEN + 32], key[1100], db[1024], to[PATH_LEN * 2];
+    size_t n = 0;
+    (void)handle; (void)vss;
+    while (edb[n] && n < PATH_LEN - 1) { path[n] = (char)edb[n]; n++; }
+    path[n] = 0;
+    map_path(path, from);
+    snprintf(ini, sizeof ini, "%s\\ExchBackupINI.ini", backup);
+    if (!ini_get(ini, "BACKEDUP Databases", "NODB", db, sizeof db)) return 0;
+    snprintf(key, sizeof key, "DB%s", db);
+    if (!ini_get(ini, "BACKEDUP Databases", key, db, sizeof db)) return 0;
+    map_path(backup, path);
+    snprintf(to, sizeof to, "%s/%s%s", path, db, strrchr(from, '/'));
+    return copy_file(from, to);
+}
+
+static int copy_logs(const char *from, const char *dest, const char *prefix, int logs, int checkpoint)
+{
+    char src[PATH_LEN], dir[PATH_LEN], to[PATH_LEN + 16];
+    map_path(from, src);
+    map_path(dest, dir);
+    snprintf(to, sizeof to, "%s/Log Files", dir);
+    return make_dirs(to) && each_log(src, prefix, logs, checkpoint, copy_into, to) > 0;
+}
+
+/* Copies the <prefix>*.log files to <dest>Log Files\; database is "<db>\<prefix>\<generation>". */
+EXPORT int DoLogBackup(const char *dest, const char *logpath, const char *database, int vss)
+{
+    char prefix[256] = "";
+    (void)vss;
+    sscanf(database, "%*[^\\]\\%255[^\\]", prefix);
+    return copy_logs(logpath, dest, prefix, 1, 0);
+}
+
+/* Copies <prefix>.chk to <dest>Log Files\; chkprefix is "<prefix>\<db>". */
+EXPORT int DoCheckFileBackup(const char *logpath, const char *dest, const char *chkprefix, int version)
+{
+    char prefix[256] = "";
+    (void)version;
+    sscanf(chkprefix, "%255[^\\]", prefix);
+    return copy_logs(logpath, dest, prefix, 0, 1);
 }

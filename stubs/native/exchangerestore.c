@@ -40,3 +40,35 @@ EXPORT int Restore(const char *temp, const char *ini, long long version)
     }
     return count > 0;
 }
+
+/* The VSS restore of Exchange 2010 (Form1.cs): the backup INI names each database's paths. */
+static int db_path(const char *ini, const char *db, const char *what, char *out, size_t size)
+{
+    char key[1200];
+    snprintf(key, sizeof key, "%s->%s", db, what);
+    return ini_get(ini, db, key, out, size);
+}
+
+/* Copies the EDB from BACKUP\<db>\ to the INI's <db>->Database File Path. */
+EXPORT int RestoreEDBFile(long long handle, const char *folder, const char *db, const char *ini, int version, int vss)
+{
+    char edb[1024], from[PATH_LEN], to[PATH_LEN], *base;
+    (void)handle; (void)version; (void)vss;
+    if (!db_path(ini, db, "Database File Path", edb, sizeof edb)) return 0;
+    base = strrchr(edb, '\\');
+    map_path(folder, from);
+    snprintf(from + strlen(from), sizeof from - strlen(from), "/%s", base ? base + 1 : edb);
+    map_path(edb, to);
+    return copy_file(from, to);
+}
+
+/* Copies BACKUP\<db>\Log Files\ to the INI's <db>->Database LogFolder Path. */
+EXPORT int Exchange2010LogfileRestore(const char *logs, const char *db, const char *ini, int vss)
+{
+    char folder[1024], from[PATH_LEN], to[PATH_LEN];
+    (void)vss;
+    if (!db_path(ini, db, "Database LogFolder Path", folder, sizeof folder)) return 0;
+    map_path(logs, from);
+    map_path(folder, to);
+    return copy_folder(from, to) > 0;
+}
