@@ -552,7 +552,7 @@ namespace WindowsApplication4
         void Do_EdbRestore(String backuppath, String database, String inifile)
         {
             writetrace(@"Entered the Do_EdbRestore for Database :"+database, 2);
-            RestoreEDBFile(0, backuppath.ToCharArray(), database.ToCharArray(), inifile.ToCharArray(), 1, true);
+            RestoreEDBFile(0, (backuppath + "\0").ToCharArray(), (database + "\0").ToCharArray(), (inifile + "\0").ToCharArray(), 1, true);
             Thread.Sleep(100);
 
             writetrace(@"Exist from the Do_EdbRestore" + database, 2);
@@ -569,7 +569,7 @@ namespace WindowsApplication4
         {
             bool logsstutus=false;
             writetrace(@"Entered the Exchange2010LogfileRestore for databae :"+database, 2);
-            logsstutus = Exchange2010LogfileRestore(logbackuppath.ToCharArray(), database.ToCharArray(), inifile.ToCharArray(), true);
+            logsstutus = Exchange2010LogfileRestore((logbackuppath + "\0").ToCharArray(), (database + "\0").ToCharArray(), (inifile + "\0").ToCharArray(), true);
             writetrace(@"Exist from Exchange2010LogfileRestore for database :"+database, 2);
             return logsstutus;
 
@@ -1434,7 +1434,7 @@ namespace WindowsApplication4
                         WritePrivateProfileString("SPLITFILEINFO", "SplitFiles", "yes", Backup_path + "ExchBackupINI.ini");
                        
                         char[] foldername = new char[256];
-                        foldername = Backup_path.ToCharArray();
+                        foldername = (Backup_path + "\0").ToCharArray();
 
                         
                         writetrace(@"Started the backup of database :"+dataitems[i],1);
@@ -1511,10 +1511,10 @@ namespace WindowsApplication4
                                
                                     char[] source = new char[256];
                             
-                                    source = sourcepath.ToCharArray();
+                                    source = (sourcepath + "\0").ToCharArray();
                                     
                                     char[] destination = new char[256];
-                                    destination = destpath.ToCharArray();
+                                    destination = (destpath + "\0").ToCharArray();
                                     char[] chkfile = new char[256];
 
                                     string chkpath = Geteseutillogpath(sourcepath + "\\" + logprefix + ".chk");
@@ -1533,7 +1533,7 @@ namespace WindowsApplication4
                                     // Example: database "DB1" with prefix "E00" and checkpoint
                                     // generation "1A" gives "DB1\E00\1A".
                                     chkfile1 = dbanme1 + "\\" + logprefix + "\\" + chkpath1;
-                                    chkfile = chkfile1.ToCharArray();
+                                    chkfile = (chkfile1 + "\0").ToCharArray();
                                     writetrace(@"Entered the logbackup for database from VSS :" + dataitems[i], 2);
                                     try
                                     {
@@ -1589,7 +1589,7 @@ namespace WindowsApplication4
                                         writetrace(@"Entered checkfilebackup for the  :" + dataitems[i], 2);
 
                                         // 2010 is passed as the version argument.
-                                        DoCheckFileBackup(sss.ToCharArray(), destpath.ToCharArray(), data2.ToCharArray(), 2010);
+                                        DoCheckFileBackup((sss + "\0").ToCharArray(), (destpath + "\0").ToCharArray(), (data2 + "\0").ToCharArray(), 2010);
                                        
                                         writetrace(@"Exit from the checkfilebackup for the database  :" + dataitems[i], 2);
                                         
