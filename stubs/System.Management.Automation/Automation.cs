@@ -27,7 +27,7 @@ namespace System.Management.Automation
 
         public string Name { get; private set; }
 
-        public object Value { get; set; }
+        public object Value { get; private set; }
     }
 
     /// <summary>Members found by name, ignoring case as PowerShell does; a missing one is null.</summary>
@@ -41,10 +41,7 @@ namespace System.Management.Automation
         }
     }
 
-    public class PSSnapInException : Exception
-    {
-        public PSSnapInException(string message) : base(message) { }
-    }
+    public class PSSnapInException : Exception { }
 
     /// <summary>A snap-in: runs its cmdlets by name with their named parameters.</summary>
     public abstract class PSSnapIn
