@@ -9,6 +9,13 @@ Public Class BackupRestoreTests
         Return dest
     End Function
 
+    ''' <summary>Writes the ExRestStatus.ini that the restore branch reads and answers its path.</summary>
+    Private Shared Function RestStatus(host As StandInHost, tempPath As String, iniPath As String) As String
+        Dim status = Path.Combine(host.UserDir, "ExRestStatus.ini")
+        File.WriteAllText(status, "[EXCHRESTORE]" & vbCrLf & "RestTempPath=" & tempPath & vbCrLf & "BackupINIFilePath=" & iniPath & vbCrLf)
+        Return status
+    End Function
+
     Private Shared Function UserFile(host As StandInHost, name As String) As String
         Return File.ReadAllText(Path.Combine(host.UserDir, name))
     End Function
@@ -65,8 +72,7 @@ Public Class BackupRestoreTests
             Dim edb = File.ReadAllText(host.ServerFile("E/DB1/DB1.edb"))
             File.WriteAllText(host.ServerFile("E/DB1/DB1.edb"), "changed")
             File.Delete(host.ServerFile("F/DB1/Logs/E00.chk"))
-            Dim status = Path.Combine(host.UserDir, "ExRestStatus.ini")
-            File.WriteAllText(status, "[EXCHRESTORE]" & vbCrLf & "RestTempPath=" & dest & "\" & vbCrLf & "BackupINIFilePath=" & dest & "\ExchBackupINI.ini" & vbCrLf)
+            Dim status = RestStatus(host, dest & "\", dest & "\ExchBackupINI.ini")
 
             Assert.Equal(0, host.Run("2restore"))
 
@@ -79,8 +85,7 @@ Public Class BackupRestoreTests
     <Fact>
     Public Sub Mode2_AMissingBackupIni_WritesStatus2()
         Using host As New StandInHost(Databases)
-            Dim status = Path.Combine(host.UserDir, "ExRestStatus.ini")
-            File.WriteAllText(status, "[EXCHRESTORE]" & vbCrLf & "RestTempPath=" & host.Dir & "\" & vbCrLf & "BackupINIFilePath=" & host.Dir & "\missing.ini" & vbCrLf)
+            Dim status = RestStatus(host, host.Dir & "\", host.Dir & "\missing.ini")
 
             Assert.Equal(0, host.Run("2restore"))
 

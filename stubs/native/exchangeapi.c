@@ -221,12 +221,11 @@ EXPORT long long DoBackup(const char *server, const char *annotation, const char
             ini_set(bkini, "BACKEDUP Databases", key, name);
             snprintf(value, sizeof value, "%d", atoi(key + 2));
             ini_set(bkini, "BACKEDUP Databases", "NODB", value);
-            snprintf(key, sizeof key, "%s->Storage Group", name);
-            ini_set(bkini, name, key, group);
-            snprintf(key, sizeof key, "%s->Database File Path", name);
-            ini_set(bkini, name, key, d.edb);
-            snprintf(key, sizeof key, "%s->Database LogFolder Path", name);
-            ini_set(bkini, name, key, d.logs);
+            const char *fields[][2] = { { "Storage Group", group }, { "Database File Path", d.edb }, { "Database LogFolder Path", d.logs } };
+            for (int f = 0; f < 3; f++) {
+                snprintf(key, sizeof key, "%s->%s", name, fields[f][0]);
+                ini_set(bkini, name, key, fields[f][1]);
+            }
         }
         if (pass == 0 && (make_dirs(dir), statvfs(dir, &fs) == 0) &&
             (unsigned long long)fs.f_bavail * fs.f_frsize < need) return -3;

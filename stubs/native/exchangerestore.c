@@ -11,37 +11,7 @@ EXPORT int FreeExchangeDllRest(void) { return 1; }
 EXPORT int SetPrivilegeRst(void) { return 1; }
 EXPORT int ReleasePrivilegeRst(void) { return 1; }
 
-/* Copies each database recorded in the backup INI from temp\<group>\<db>\ back to its EDB path
-   and its log folder; true when all were copied. */
-EXPORT int Restore(const char *temp, const char *ini, long long version)
-{
-    char file[PATH_LEN], dir[PATH_LEN], value[64], key[1200], name[1024], group[1024], edb[1024], logs[1024];
-    (void)version;
-    map_path(ini, file);
-    map_path(temp, dir);
-    if (!is_file(file) || !ini_get(file, "BACKEDUP Databases", "NODB", value, sizeof value)) return 0;
-    int count = atoi(value);
-    for (int i = 1; i <= count; i++) {
-        snprintf(key, sizeof key, "DB%d", i);
-        if (!ini_get(file, "BACKEDUP Databases", key, name, sizeof name)) return 0;
-        snprintf(key, sizeof key, "%s->Storage Group", name);
-        ini_get(file, name, key, group, sizeof group);
-        snprintf(key, sizeof key, "%s->Database File Path", name);
-        ini_get(file, name, key, edb, sizeof edb);
-        snprintf(key, sizeof key, "%s->Database LogFolder Path", name);
-        ini_get(file, name, key, logs, sizeof logs);
-        char src[PATH_LEN * 2], to[PATH_LEN], *base = strrchr(edb, '\\');
-        snprintf(src, sizeof src, "%s/%s/%s/%s", dir, group, name, base ? base + 1 : edb);
-        map_path(edb, to);
-        if (!copy_file(src, to)) return 0;
-        snprintf(src, sizeof src, "%s/%s/%s/Log Files", dir, group, name);
-        map_path(logs, to);
-        if (copy_folder(src, to) < 0) return 0;
-    }
-    return count > 0;
-}
-
-/* The VSS restore of Exchange 2010 (Form1.cs): the backup INI names each database's paths. */
+/* The backup INI names each database's paths as "<db>-><what>" in the database's section. */
 static int db_path(const char *ini, const char *db, const char *what, char *out, size_t size)
 {
     char key[1200];
@@ -49,7 +19,8 @@ static int db_path(const char *ini, const char *db, const char *what, char *out,
     return ini_get(ini, db, key, out, size);
 }
 
-/* Copies the EDB from BACKUP\<db>\ to the INI's <db>->Database File Path. */
+/* Copies the EDB from BACKUP\<db>\ to the INI's <db>->Database File Path (Form1.cs's VSS
+   restore; Restore below too). */
 EXPORT int RestoreEDBFile(long long handle, const char *folder, const char *db, const char *ini, int version, int vss)
 {
     char edb[1024], from[PATH_LEN], to[PATH_LEN], *base;
@@ -71,4 +42,28 @@ EXPORT int Exchange2010LogfileRestore(const char *logs, const char *db, const ch
     map_path(logs, from);
     map_path(folder, to);
     return copy_folder(from, to) > 0;
+}
+
+/* Copies each database recorded in the backup INI from temp\<group>\<db>\ back to its EDB path
+   and its log folder; true when all were copied. */
+EXPORT int Restore(const char *temp, const char *ini, long long version)
+{
+    char file[PATH_LEN], dir[PATH_LEN], value[64], key[32], name[1024], group[1024], logs[1024];
+    map_path(ini, file);
+    map_path(temp, dir);
+    if (!is_file(file) || !ini_get(file, "BACKEDUP Databases", "NODB", value, sizeof value)) return 0;
+    int count = atoi(value);
+    for (int i = 1; i <= count; i++) {
+        snprintf(key, sizeof key, "DB%d", i);
+        if (!ini_get(file, "BACKEDUP Databases", key, name, sizeof name)) return 0;
+        db_path(file, name, "Storage Group", group, sizeof group);
+        db_path(file, name, "Database LogFolder Path", logs, sizeof logs);
+        char src[PATH_LEN * 2], to[PATH_LEN];
+        snprintf(src, sizeof src, "%s/%s/%s", dir, group, name);
+        if (!RestoreEDBFile(0, src, name, file, (int)version, 0)) return 0;
+        snprintf(src, sizeof src, "%s/%s/%s/Log Files", dir, group, name);
+        map_path(logs, to);
+        if (copy_folder(src, to) < 0) return 0;
+    }
+    return count > 0;
 }

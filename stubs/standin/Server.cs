@@ -57,53 +57,59 @@ namespace StandIn
     {
         public static IEnumerable<string> Sections(string file)
         {
-            return Lines(file).Select(l => l.Trim()).Where(l => l.StartsWith("[") && l.Contains("]"))
-                .Select(l => l.Substring(1, l.IndexOf(']') - 1).Trim());
+            return Lines(file).Select(SectionOf).Where(s => s != null);
         }
 
         /// <summary>The key's trimmed value, or null when the file, section or key is missing.</summary>
         public static string Get(string file, string section, string key)
         {
-            string current = null;
-            foreach (string raw in Lines(file))
-            {
-                string line = raw.Trim();
-                int eq = line.IndexOf('=');
-                if (line.StartsWith("[") && line.Contains("]"))
-                    current = line.Substring(1, line.IndexOf(']') - 1).Trim();
-                else if (eq > 0 && Same(current, section) && Same(line.Substring(0, eq).Trim(), key))
-                    return line.Substring(eq + 1).Trim();
-            }
-            return null;
+            string[] lines = Lines(file);
+            int end, at = Find(lines, section, key, out end);
+            return at < 0 ? null : lines[at].Substring(lines[at].IndexOf('=') + 1).Trim();
         }
 
         /// <summary>Adds or replaces the key, creating the file and section as needed.</summary>
         public static void Set(string file, string section, string key, string value)
         {
             var lines = Lines(file).ToList();
+            int end, at = Find(lines, section, key, out end);
+            if (at >= 0)
+                lines[at] = key + "=" + value;
+            else
+            {
+                if (end < 0) { lines.Add("[" + section + "]"); end = lines.Count - 1; }
+                lines.Insert(end + 1, key + "=" + value);
+            }
+            File.WriteAllLines(file, lines);
+        }
+
+        /// <summary>The index of the key's line, or -1; end is the section's last non-blank line
+        /// (-1 when there is no such section).</summary>
+        static int Find(IList<string> lines, string section, string key, out int end)
+        {
             string current = null;
-            int end = -1;
+            end = -1;
             for (int i = 0; i < lines.Count; i++)
             {
                 string line = lines[i].Trim();
                 int eq = line.IndexOf('=');
-                if (line.StartsWith("[") && line.Contains("]"))
-                    current = line.Substring(1, line.IndexOf(']') - 1).Trim();
-                else if (eq > 0 && Same(current, section) && Same(line.Substring(0, eq).Trim(), key))
-                {
-                    lines[i] = key + "=" + value;
-                    File.WriteAllLines(file, lines);
-                    return;
-                }
+                current = SectionOf(line) ?? current;
+                if (SectionOf(line) == null && eq > 0 && Same(current, section) && Same(line.Substring(0, eq).Trim(), key))
+                    return i;
                 if (Same(current, section) && line != "") end = i;
             }
-            if (end < 0) { lines.Add("[" + section + "]"); end = lines.Count - 1; }
-            lines.Insert(end + 1, key + "=" + value);
-            File.WriteAllLines(file, lines);
+            return -1;
+        }
+
+        /// <summary>The name of a "[section]" line, or null for any other line.</summary>
+        static string SectionOf(string line)
+        {
+            line = line.Trim();
+            return line.StartsWith("[") && line.Contains("]") ? line.Substring(1, line.IndexOf(']') - 1).Trim() : null;
         }
 
         static bool Same(string a, string b) { return a != null && a.Equals(b, StringComparison.OrdinalIgnoreCase); }
 
-        static IEnumerable<string> Lines(string file) { return File.Exists(file) ? File.ReadAllLines(file) : new string[0]; }
+        static string[] Lines(string file) { return File.Exists(file) ? File.ReadAllLines(file) : new string[0]; }
     }
 }
