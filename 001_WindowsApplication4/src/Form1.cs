@@ -74,12 +74,13 @@ namespace WindowsApplication4
         public Form1() 
         {
             // A Global\ named mutex spans all sessions on the machine. A second copy that cannot
-            // take it at once exits with code 0 and does nothing.
+            // take it at once exits with code 0 and does nothing. The mutex is held until this
+            // copy exits.
             string mutexId = "c0a76b5a-12ab-45c5-b9d9-d693faa6e7b9";
             string[] args = Environment.GetCommandLineArgs();
 
           
-            using  (Mutex mutex = new Mutex(false, "Global\\" + mutexId))
+            Mutex mutex = new Mutex(false, "Global\\" + mutexId);
             {
 
                if (!mutex.WaitOne(0, false))
@@ -154,6 +155,7 @@ namespace WindowsApplication4
 
             // The process always ends here after the requested work; the form is never built or
             // shown.
+            GC.KeepAlive(mutex);
             Environment.Exit(0);
 
             InitializeComponent();
@@ -1048,7 +1050,7 @@ namespace WindowsApplication4
             #region( Create the Diskshadow script )
 
             dsh = "set verbose on \r\n";
-            dsh = "set context volatile \r\n";
+            dsh += "set context volatile \r\n";
             string windowsDrive ="";
             // Takes the root of the drive the program runs from, for example "C:\" plus "IBVSS"
             // gives "C:\IBVSS". The metadata cab and vssdisk.cmd are written there and deleted by
@@ -1077,7 +1079,7 @@ namespace WindowsApplication4
             dsh += "create\r\n";
             Directory.CreateDirectory(windowsDrive);
             StreamWriter vssdiskscript = new StreamWriter(windowsDrive + "\\vssdisk.cmd");
-            vssdiskscript.Write("START /Wait wscript " + '"' + scrippath + '"' + "vss_wait.vbs");
+            vssdiskscript.Write("START /Wait wscript " + '"' + scrippath + "vss_wait.vbs" + '"');
             vssdiskscript.Close();
             Create_waitscript(scrippath);
             // exec runs after create, so the cmd, and through it the wait script, holds the backup
@@ -1782,8 +1784,8 @@ namespace WindowsApplication4
             eseinfo.RedirectStandardOutput = true;
 
             string but1 = "      Checkpoint: (";
-            // Reads eseutil output only up to the checkpoint line and returns it unchanged; if the
-            // line never appears, "" is returned.
+            // Returns the checkpoint line unchanged once eseutil has ended; if the line never
+            // appears, "" is returned.
             Process process = System.Diagnostics.Process.Start(eseinfo);
             StreamReader procop = process.StandardOutput;
 
@@ -1807,6 +1809,10 @@ namespace WindowsApplication4
 
             }
             while (value != "5");
+            procop.ReadToEnd();
+            procop.Close();
+            process.WaitForExit();
+            process.Close();
 
             return checkpoint;
         }

@@ -98,6 +98,7 @@ namespace StandIn
         /// it reads the status file, and ends once its last line reads 2.</summary>
         static int WScript(string[] args)
         {
+            if (!File.Exists(Server.MapPath(args[0]))) return 1; // wscript: "Can not find script file"
             string script = File.ReadAllText(Server.MapPath(args[0]));
             string status = Regex.Match(script, "OpenTextFile\\(\"([^\"]*)\"").Groups[1].Value;
             int sleep = int.Parse(Regex.Match(script, @"WScript\.Sleep\((\d+)\)").Groups[1].Value);
@@ -166,21 +167,50 @@ namespace StandIn
                     {
                         Match start = Regex.Match(command, @"^START\s+/Wait\s+(\S+)\s+(.*)$", RegexOptions.IgnoreCase);
                         if (!start.Success) continue;
-                        var info = new ProcessStartInfo(start.Groups[1].Value, "\"" + start.Groups[2].Value.Replace("\"", "") + "\"") { UseShellExecute = false };
-                        using (Process process = Process.Start(info)) process.WaitForExit();
+                        string script = WindowsArgument(start.Groups[2].Value);
+                        var info = new ProcessStartInfo(start.Groups[1].Value, "\"" + script.Replace("\\", "\\\\").Replace("\"", "\\\"") + "\"") { UseShellExecute = false };
+                        using (Process process = Process.Start(info))
+                        {
+                            process.WaitForExit();
+                            if (process.ExitCode == 0) continue;
+                        }
+                        // A script that fails ends diskshadow, and a volatile context's shadows with it.
+                        Say("The script " + command + " failed.");
+                        DeleteShadows(context, created);
+                        return 3;
                     }
                 }
                 else if (verb == "begin restore")
                     Say("The restore operation has started. Please issue END RESTORE when it is complete.");
                 else if (verb == "end backup" || verb == "end restore")
                 {
-                    if (context == "volatile")
-                        foreach (string device in created)
-                            Directory.Delete(Path.Combine(Server.Root, "shadows", device), true);
+                    DeleteShadows(context, created);
                     Say("The " + words[1].ToLowerInvariant() + " operation has ended.");
                 }
             }
             return 0;
+        }
+
+        static void DeleteShadows(string context, List<string> created)
+        {
+            if (context == "volatile")
+                foreach (string device in created)
+                    Directory.Delete(Path.Combine(Server.Root, "shadows", device), true);
+        }
+
+        /// <summary>The first argument of a Windows command line as a program reads it: quotes
+        /// group spaces, and a backslash before a quote makes that quote part of the argument.</summary>
+        static string WindowsArgument(string commandLine)
+        {
+            var argument = new System.Text.StringBuilder();
+            bool quoted = false;
+            for (int i = 0; i < commandLine.Length && (quoted || commandLine[i] != ' '); i++)
+            {
+                if (commandLine[i] == '\\' && i + 1 < commandLine.Length && commandLine[i + 1] == '"') argument.Append(commandLine[++i]);
+                else if (commandLine[i] == '"') quoted = !quoted;
+                else argument.Append(commandLine[i]);
+            }
+            return argument.ToString();
         }
 
         static void CopyTree(string from, string to)
