@@ -98,6 +98,8 @@ Public Class Form1
                     sBackupIniPath = Trim(Trf_ReadProfile(sInstallPath & "ElmeRa Professional" & sUserPath & "\ExRestStatus.ini", "EXCHRESTORE", "BackupINIFilePath"))
                     ' Both paths are required. Otherwise no Status is written.
                     If Not Trim(sTempRestorePath) = "" And Not Trim(sBackupIniPath) = "" Then
+                        ' A restore call that raises leaves the flag False, so Status records a failure.
+                        exchRST = False
                         exchspver = Trf_ReadProfile(System.AppDomain.CurrentDomain.BaseDirectory & "\IBWin\ExchSystemPath.ini", "SYSPATH", "ExchVersion")
                         If Not Trim(exchspver) = "" Then
                             exchversion = CLng(exchspver)
@@ -126,8 +128,6 @@ Public Class Form1
                     FreeExchangeDllRest()
                     ReleasePrivilegeRst()
                 End If
-                FreeExchangeDllRest()
-                ReleasePrivilegeRst()
             End If
         End If
         End

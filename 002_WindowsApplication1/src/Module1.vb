@@ -242,7 +242,7 @@ ExchBkpReleaseDLLErr:
         Dim tmpStorageGp1() As String
 
         Dim wszServername As String
-        Dim wszAnnotationname As String = ""
+        Dim wszAnnotationname As String
         Dim wszRegisterApps As String
         Dim wszInstancenames As String
         Dim wszDatabasenames As String
@@ -290,7 +290,7 @@ ExchBkpReleaseDLLErr:
                     wszServername = StripNull(wszServername)
                     Call WritePrivateProfileString("IBEXCHINFO", Trim("EXCHServer"), Trim(wszServername), sTmpPath)
                     sExchangeServerName = Trim(wszServername)
-                    lret = GetBackupRestoreRegistered(wszAnnotationname, wszRegisterApps)
+                    lret = GetBackupRestoreRegistered(wszServername, wszRegisterApps)
                     If lret = 0 Then
                         ' The ini is written only when the command line starts with "0". An empty
                         ' command line makes Substring raise, which ends in EXH and returns False.
@@ -567,10 +567,10 @@ EXH:
                         iRetval = DoExchangeBack(cStorageGp, sDatabaseName, Trim(sDestPath), False)
                     End If
                 End If
-                ' iRetval is not reset per group. When no backup was started for this group it
-                ' still holds the previous group's result (0 for the first group), and that result
-                ' is logged and acted on again here.
-                If iRetval = 0 Then
+                ' A group whose backup was not started has no result of its own: iRetval still
+                ' holds the previous group's, so nothing is logged or counted for it.
+                If Trim(sDatabaseName) = "" Then
+                ElseIf iRetval = 0 Then
                     If sDatabaseName = "" Then
                         Call Opt_WriteInto_TransferLog("Successfully completed the backup of storage group: '" & cStorageGp & "'.", 0)
                     Else
@@ -613,7 +613,7 @@ EXH:
         If iDBSkipCount = exEnumbackupitems.Count Then
             WriteTrace("Failed to backup all the content of backupset")
         Else
-            ' The backup ini is copied into the set only when the last group's result was 0.
+            ' The backup ini is copied into the set only when the last backup started returned 0.
             ' Neither branch changes the return value, which stays 1.
             If iRetval = 0 Then
                 If Not ExchCopyINIToBkpSet(sDestPath) Then
@@ -729,7 +729,7 @@ EXH:
         sMesg = "ldifde -f " & sExchSysPathDCFile & " -d " & """" & """" & " -r " & """" & "(objectClass=*)" & """" & " -p Base " & "-l " & """" & "rootDomainNamingContext" & """"
 
         ' Shell waits for ldifde to exit; the sleep adds time before the output file is read.
-        Call Shell(sMesg, vbHide, , True)
+        Call Shell(sMesg, vbHide, True)
         Call Sleep(1000)
         WriteTrace("Exchange : Reading the file ExchSysPathDC in  GetExchangeSystemPath Path = " & sExchSysPathDCFile)
         Dim sExchSysPathDCFileDBContent As String
@@ -758,7 +758,7 @@ EXH:
 
         sMesg = "ldifde -f " & sExchSysPathFile & " -d " & """" & "cn=configuration," & exchrootnode & """" & " -l " & "msexcheseparamsystempath" & " -r " & """" & "(|(msexcheseparamsystempath=*))" & """"
 
-        Call Shell(sMesg, vbHide, , True)
+        Call Shell(sMesg, vbHide, True)
         Call Sleep(5000)
         Call ClearBacksetData(cPaths)
 
@@ -931,9 +931,9 @@ EXH:  Call WriteTrace("Error Reason :" & Err().Description & "in procedure Clear
         sTransFileName = sInstallPath & "ElmeRa Professional" & sUserPath & "\IBWServiceLog.txt"
 
 
-        ' Except for 4 and 5, the entry also goes to IBExchangeServerBkset.txt. Errors are written
-        ' there twice, and once more when sSessionFileName is set. Every entry also ends up in
-        ' IBWServiceLog.txt.
+        ' Except for 4 and 5, the entry also goes to IBExchangeServerBkset.txt, where errors are
+        ' written twice, and to the session file when sSessionFileName is set. Every entry also
+        ' ends up in IBWServiceLog.txt.
         If bval <> 4 And bval <> 5 Then
             FileWrite = System.IO.File.AppendText(sInstallPath & "ElmeRa Professional" & sUserPath & "\IBExchangeServerBkset.txt")
             FileWrite.WriteLine(sTemp)
@@ -948,7 +948,7 @@ EXH:  Call WriteTrace("Error Reason :" & Err().Description & "in procedure Clear
 
         If bval <> 4 And bval <> 5 Then
             If sSessionFileName <> "" Then
-                FileWrite = System.IO.File.AppendText(sInstallPath & "ElmeRa Professional" & sUserPath & "\IBExchangeServerBkset.txt")
+                FileWrite = System.IO.File.AppendText(sSessionFileName)
                 FileWrite.WriteLine(sTemp)
                 FileWrite.Close()
             End If
@@ -1105,7 +1105,7 @@ EXH:
     ''' </summary>
     Public Function ReadExchPathFromRegistry(ByVal rKey As String) As String
         On Error GoTo Errorhandler
-        Dim rKeynew As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\BackupRestore\DllPaths", True)
+        Dim rKeynew As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\BackupRestore\DllPaths")
         Dim rValue As String = rKeynew.GetValue("esebcli2")
         rKeynew.Close()
         Return rValue
@@ -1195,6 +1195,7 @@ Errhandler:
                 Loop
                 fhTmpExchangeBackupSet.Close()
             Else
+                fhTmpExchangeBackupSet.Close()
                 AssignExchangeBackupset = False
             End If
         Else

@@ -24,6 +24,9 @@ Public Class BackupRestoreTests
     Public Sub Mode1_BacksUpTheListedDatabasesOfEachStorageGroup()
         Using host As New StandInHost(Databases)
             If File.Exists(SystemPathIni) Then File.Delete(SystemPathIni)
+            ' The directory answers each ldifde query after 2 seconds, later than the program's pauses.
+            Dim server = host.ServerFile("exchange.ini")
+            File.WriteAllText(server, File.ReadAllText(server).Replace("[Server]", "[Server]" & vbLf & "DirectoryDelay=2000"))
 
             Dim dest = BackUp(host, "First Storage Group\DB1", "Second Storage Group\PF1")
 
@@ -39,6 +42,18 @@ Public Class BackupRestoreTests
             Assert.Contains("Exchange Server scheduled Backup started.", log)
             Assert.Contains("Successfully completed the backup of storage group: 'First Storage Group', Database : 'DB1'.", log)
             Assert.Contains("Successfully completed the backup of storage group: 'Second Storage Group', Database : 'PF1'.", UserFile(host, "IBExchangeServerBkset.txt"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Mode1_AStorageGroupWithoutDatabases_IsNeitherLoggedNorCountedAndTheIniIsKept()
+        Using host As New StandInHost(Databases)
+            Dim dest = BackUp(host, "First Storage Group\DB1", "Gone Group\")
+
+            Dim log = UserFile(host, "IBWServiceLog.txt")
+            Assert.Contains("Successfully completed the backup of storage group: 'First Storage Group', Database : 'DB1'.", log)
+            Assert.DoesNotContain("'Gone Group'", log)
+            Assert.True(File.Exists(Path.Combine(dest, "ExchBackupINI.ini")))
         End Using
     End Sub
 

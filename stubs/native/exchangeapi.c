@@ -45,9 +45,8 @@ EXPORT long long GetServerName(uint16_t *name)
 
 EXPORT long long GetBackupRestoreRegistered(const char *server, uint16_t *apps)
 {
-    char ini[PATH_LEN];
-    (void)server;
-    if (!server_ini(ini)) return -1;
+    char ini[PATH_LEN], name[1024];
+    if (!server_ini(ini) || !server || !ini_get(ini, "Server", "Name", name, sizeof name) || strcasecmp(server, name)) return -1;
     put_wide(apps, INFORMATION_STORE "#");
     return 0;
 }

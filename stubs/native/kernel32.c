@@ -3,6 +3,8 @@
 #include "standin.h"
 #include <stdio.h>
 #include <string.h>
+#include <errno.h>
+#include <time.h>
 #include <unistd.h>
 
 EXPORT long GetPrivateProfileStringA(const char *section, const char *key, const char *def,
@@ -40,9 +42,12 @@ EXPORT long WritePrivateProfileString(const char *section, const char *key, cons
     return WritePrivateProfileStringA(section, key, value, file);
 }
 
+/* Windows' Sleep is not cut short by a signal (Mono's collector and child processes send them). */
 EXPORT void Sleep(int milliseconds)
 {
-    usleep((useconds_t)milliseconds * 1000);
+    struct timespec left = { milliseconds / 1000, (milliseconds % 1000) * 1000000L };
+    while (nanosleep(&left, &left) == -1 && errno == EINTR)
+        ;
 }
 
 /* Paths here have no short form: an existing path is answered as it is. */

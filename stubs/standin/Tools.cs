@@ -88,6 +88,7 @@ namespace StandIn
                         entries.Add("dn: " + dn + "\r\nchangetype: add\r\nmsExchESEParamSystemPath: " + Server.Get(group.First(), "LogFolderPath"));
                 }
             }
+            Thread.Sleep(int.Parse(Server.Get("Server", "DirectoryDelay") ?? "0")); // the directory's answer time, in ms
             File.WriteAllText(Server.MapPath(options["-f"]), string.Concat(entries.Select(e => e + "\r\n\r\n")));
             Say("Exporting directory to file " + options["-f"]);
             Say(entries.Count + " entries exported");
