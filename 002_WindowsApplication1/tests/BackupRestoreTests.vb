@@ -24,7 +24,7 @@ Public Class BackupRestoreTests
     Public Sub Mode1_BacksUpTheListedDatabasesOfEachStorageGroup()
         Using host As New StandInHost(Databases)
             If File.Exists(SystemPathIni) Then File.Delete(SystemPathIni)
-            ' The directory answers each ldifde query after 2 seconds, later than the program's pauses.
+            ' The directory answers each ldifde query after 2 seconds, longer than the program's first pause.
             Dim server = host.ServerFile("exchange.ini")
             File.WriteAllText(server, File.ReadAllText(server).Replace("[Server]", "[Server]" & vbLf & "DirectoryDelay=2000"))
 

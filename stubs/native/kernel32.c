@@ -5,7 +5,6 @@
 #include <string.h>
 #include <errno.h>
 #include <time.h>
-#include <unistd.h>
 
 EXPORT long GetPrivateProfileStringA(const char *section, const char *key, const char *def,
                                      char *buf, int size, const char *file)

@@ -99,8 +99,9 @@ namespace StandIn
         /// it reads the status file, and ends once its last line reads 2.</summary>
         static int WScript(string[] args)
         {
-            if (!File.Exists(Server.MapPath(args[0]))) return 1; // wscript: "Can not find script file"
-            string script = File.ReadAllText(Server.MapPath(args[0]));
+            string file = Server.MapPath(args[0]);
+            if (!File.Exists(file)) return 1; // wscript: "Can not find script file"
+            string script = File.ReadAllText(file);
             string status = Regex.Match(script, "OpenTextFile\\(\"([^\"]*)\"").Groups[1].Value;
             int sleep = int.Parse(Regex.Match(script, @"WScript\.Sleep\((\d+)\)").Groups[1].Value);
             string line = "1";
