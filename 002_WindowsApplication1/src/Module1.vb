@@ -1105,7 +1105,7 @@ EXH:
     ''' </summary>
     Public Function ReadExchPathFromRegistry(ByVal rKey As String) As String
         On Error GoTo Errorhandler
-        Dim rKeynew As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\BackupRestore\DllPaths")
+        Dim rKeynew As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\BackupRestore\DllPaths", True)
         Dim rValue As String = rKeynew.GetValue("esebcli2")
         rKeynew.Close()
         Return rValue
