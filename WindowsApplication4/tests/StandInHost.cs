@@ -22,7 +22,7 @@ namespace WindowsApplication4.Tests
         /// <summary>databases: "NAME=Type,Storage group,EDB drive,Log drive"; none: no server.</summary>
         public StandInHost(params string[] databases)
         {
-            Copy(Path.Combine(Repo, "001_WindowsApplication4", "bin"), App);
+            Copy(Path.Combine(Repo, "WindowsApplication4", "bin"), App);
             if (databases.Length > 0)
                 Assert.Equal(0, Start(Path.Combine(Repo, "stubs", "setup-server"), new[] { Root }.Concat(databases), Dir));
         }

@@ -31,7 +31,7 @@ Public NotInheritable Class StandInHost
 
     ''' <summary>databases: "NAME=Type,Storage group,EDB drive,Log drive"; none: no server.</summary>
     Public Sub New(ParamArray databases As String())
-        Copy(Path.Combine(Repo, "002_WindowsApplication1", "bin"), App)
+        Copy(Path.Combine(Repo, "WindowsApplication1", "bin"), App)
         Directory.CreateDirectory(UserDir)
         If databases.Length > 0 Then
             Assert.Equal(0, Start(Path.Combine(Repo, "stubs", "setup-server"), {Root}.Concat(databases), Dir))
