@@ -36,7 +36,6 @@ namespace WindowsApplication4
         private static extern bool DoCheckFileBackup(char[] logpath, char[] bkpath, char[] chkprefix, int version);
 
 
-        // IB_150 FOR DAG RESTORE
 
         [DllImport("ExchangeRestore64.dll")]
         private static extern bool RestoreEDBFile(Int64 Handle, char[] cEdbFilePath, char[] database, char[] cBackupINIPath, int g_nVersion, bool vssbackup);
@@ -64,10 +63,8 @@ namespace WindowsApplication4
  
         ArrayList arr_Exposedisk = new ArrayList();
         ArrayList volumes = new ArrayList();
-        // IB_150 FOR USING IN DB_LEVEL FILE SPLITTING
         Hashtable datainfo = new Hashtable();
 
-        //VSS DAG SER 
         ArrayList mountdb=new ArrayList();
         string logprefix="";
 
@@ -174,7 +171,6 @@ namespace WindowsApplication4
          {
 
 
-             // IB_150 DAG
              if (File.Exists(Application.StartupPath + @"\IBWIN\ExchangeVSS_Trace.txt"))
              {
                  File.Delete(Application.StartupPath + @"\IBWIN\ExchangeVSS_Trace.txt");
@@ -339,7 +335,6 @@ namespace WindowsApplication4
                         string exchlogpath = "";
                         string exchdbpath = "";
 
-                        // IB_150 MODIFIED FOR DB_LEVEL_SPLITTING
 
                         databasename1 = null ;
                         databasename1 = restoredbs[itercount];
@@ -405,7 +400,6 @@ namespace WindowsApplication4
                 procop.Close();
                 process.Close();
 
-                // IB_150 DAG
                 if (File.Exists(Backuppath + "ib-data.cab"))
                 {
                     File.Delete("IBWIN\\ib-data.cab" );
@@ -414,7 +408,6 @@ namespace WindowsApplication4
 
                 #endregion
 
-                //IB_150 DAG                
                
 
                 RunspaceConfiguration rspaceconfig1 = RunspaceConfiguration.Create();
@@ -1189,12 +1182,11 @@ namespace WindowsApplication4
         }
 
         /// <summary>
-        /// Get the Exchange dags
+        /// Adds the names of the mounted databases to mountdb
         /// </summary>
         /// <returns></returns>
         /// 
 
-        //VSS DAG SER
         public bool mount_databases()
         {
             // Adds to the shared mountdb list without clearing it, so a second call would add each
@@ -1294,7 +1286,6 @@ namespace WindowsApplication4
 
                 try
                 {
-                    // IB_150
                     Thread.Sleep(10000);
                     process.Close();
                     Thread.Sleep(10000);
@@ -1348,7 +1339,6 @@ namespace WindowsApplication4
 
                 try
                 {
-                    // IB_150
                     Thread.Sleep(10000);
                     process.Close();
                     Thread.Sleep(10000);
@@ -1455,7 +1445,6 @@ namespace WindowsApplication4
                                 writefile(scrippath + @"VSS_status.txt", "2");
                                 try
                                 {
-                                    // IB_150
                                     Thread.Sleep(10000);
                                     process.Close();
                                     Thread.Sleep(10000);
@@ -1476,7 +1465,6 @@ namespace WindowsApplication4
                             writefile(scrippath + @"VSS_status.txt", "2");
                             try
                             {
-                                // IB_150
                                 Thread.Sleep(10000);
                                 process.Close();
                                 Thread.Sleep(10000);
@@ -1556,11 +1544,9 @@ namespace WindowsApplication4
                                 else
                                 {
                                     writetrace(@"VSS Path does not exists in DoLogBackup",2);
-                                    // IB_150
                                     writefile(scrippath + @"VSS_status.txt", "2");
                                     try
                                     {
-                                        // IB_150
                                         Thread.Sleep(10000);
                                         process.Close();
                                         Thread.Sleep(10000);
@@ -1636,7 +1622,6 @@ namespace WindowsApplication4
 
                 try
                 {
-                    // IB_150
                     Thread.Sleep(10000);
                     process.Close();
                     Thread.Sleep(10000);
@@ -1669,7 +1654,6 @@ namespace WindowsApplication4
             }
 
 
-            // IB_150 DAG
             string content = "";
             value = "1";
             whole="";
@@ -1681,7 +1665,6 @@ namespace WindowsApplication4
 
                 try
                 {
-                    // IB_150
                     Thread.Sleep(10000);
                     process.Close();
                     Thread.Sleep(10000);
@@ -1751,7 +1734,6 @@ namespace WindowsApplication4
         {
             string esepath;
 
-            // REGISTYRY  CHANGE
             Microsoft.Win32.RegistryKey exch2007Key
         = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"SYSTEM\CurrentControlSet\Control\BackupRestore\DllPaths");
             string exppath = (string)(exch2007Key.GetValue("esebcli2"));
@@ -1841,7 +1823,7 @@ namespace WindowsApplication4
         }
 
 
-        //To delete the files  IB_150
+        //To delete the files
         public void deletefiles()
         {
             // Removes the scripts and the IBVSS folder left by backup and restore. Any failure is
