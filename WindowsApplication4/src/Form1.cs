@@ -106,14 +106,14 @@ namespace WindowsApplication4
                     string inputfile = "";
                     string Backuppath = "";
 
-                    if (args[2].ToString() != "")
+                    if (args[2] != "")
                     {
-                        inputfile = args[2].ToString();
+                        inputfile = args[2];
                     }
 
-                    if (args[3].ToString() != "")
+                    if (args[3] != "")
                     {
-                        Backuppath = args[3].ToString();
+                        Backuppath = args[3];
                     }
                     #endregion
 
@@ -128,21 +128,21 @@ namespace WindowsApplication4
                 {
                     #region( Set Inputs )
                     string Backuppath = "";
-                    string dbname = "";
+                    string inputfile = "";
 
-                    if (args[2].ToString() != "")
+                    if (args[2] != "")
                     {
-                        Backuppath = args[2].ToString();
+                        Backuppath = args[2];
                     }
 
-                    if (args[3].ToString() != "")
+                    if (args[3] != "")
                     {
-                        dbname = args[3].ToString();
+                        inputfile = args[3];
                     }
                     #endregion
 
                     // Temporary scripts are removed after a restore whatever its result.
-                    ExchangeRestore(Backuppath, dbname);
+                    ExchangeRestore(Backuppath, inputfile);
                     deletefiles();
                 }
                 #endregion
@@ -165,9 +165,9 @@ namespace WindowsApplication4
         /// Exchange Restore functionality
         /// </summary>
         /// <param name="Backuppath"></param>
-        /// <param name="databasenames"></param>
+        /// <param name="listfile"></param>
         /// <returns></returns>
-        bool ExchangeRestore(string Backuppath, string databasename)
+        bool ExchangeRestore(string Backuppath, string listfile)
          {
 
 
@@ -196,13 +196,13 @@ namespace WindowsApplication4
             Pipeline publicFolderpipelineExc = currentRunspace.CreatePipeline(getpublicfolderdatabase);
 
             Collection<PSObject> execObjs = pipelineExc.Invoke();
-            Collection<PSObject> PubliFolderobjs = publicFolderpipelineExc.Invoke();
+            Collection<PSObject> publicFolderObjs = publicFolderpipelineExc.Invoke();
 
             // A missing list file leaves alldbs empty, so nothing is checked or restored, yet
             // mounting and status handling still run.
-            if (File.Exists(databasename))
+            if (File.Exists(listfile))
             {
-                StreamReader sr = new StreamReader(databasename);
+                StreamReader sr = new StreamReader(listfile);
                 alldbs = sr.ReadToEnd();
                 sr.Close();
 
@@ -219,13 +219,13 @@ namespace WindowsApplication4
             ArrayList restoreddb=new ArrayList();
             foreach (PSObject execObj in execObjs)
             {
-                string databasenamme = ((execObj.Properties["Name"]).Value).ToString();
-                Servdatabase.Add(databasenamme);
+                string dbname = ((execObj.Properties["Name"]).Value).ToString();
+                Servdatabase.Add(dbname);
             }
-            foreach (PSObject execObj in PubliFolderobjs)
+            foreach (PSObject execObj in publicFolderObjs)
             {
-                string databasenamme = ((execObj.Properties["Name"]).Value).ToString();
-                Servdatabase.Add(databasenamme);
+                string dbname = ((execObj.Properties["Name"]).Value).ToString();
+                Servdatabase.Add(dbname);
             }
 
             for (int i = 0; i < restoredbs.Length; i++)
@@ -331,42 +331,29 @@ namespace WindowsApplication4
                     {
                         #region(Restore Mailbox Database)
 
-                        string databasename1 = "";
-                        string exchlogpath = "";
-                        string exchdbpath = "";
-
-
-                        databasename1 = null ;
-                        databasename1 = restoredbs[itercount];
-
-                        exchdbpath = null;
-                        exchdbpath = Backuppath + databasename1 + "\\";
-                        exchlogpath = null;
-                        exchlogpath = Backuppath + databasename1 + "\\Log Files\\";
-
-                        string edbname = null;
-                        edbname = databasename1;
+                        string databasename = restoredbs[itercount];
+                        string exchdbpath = Backuppath + databasename + "\\";
+                        string exchlogpath = Backuppath + databasename + "\\Log Files\\";
 
                         Application.DoEvents();
-                        String param = Backuppath + "ExchBackupINI.ini";
 
-                        writetrace("Started the Restore for the database :"+edbname,1);
+                        writetrace("Started the Restore for the database :"+databasename,1);
 
-                        writetrace("Started the Restore for the database in Do_EdbRestore for the database :" + edbname, 2);
+                        writetrace("Started the Restore for the database in Do_EdbRestore for the database :" + databasename, 2);
                         
-                        Do_EdbRestore( exchdbpath, edbname, Backuppath+"ExchBackupINI.ini");
+                        Do_EdbRestore( exchdbpath, databasename, Backuppath+"ExchBackupINI.ini");
 
-                        writetrace("Started the Restore for the database in Do_EdbRestore for the database :" + edbname, 2);
+                        writetrace("Started the Restore for the database in Do_EdbRestore for the database :" + databasename, 2);
 
-                            bool logsstutus = false;
+                            bool logsstatus = false;
                         // Only databases whose log restore reports success are mounted below.
-                        logsstutus = Do_LogRestore(exchlogpath, edbname, Backuppath + "ExchBackupINI.ini");
-                        if (logsstutus)
+                        logsstatus = Do_LogRestore(exchlogpath, databasename, Backuppath + "ExchBackupINI.ini");
+                        if (logsstatus)
                         {
                             restoreddb.Add(restoredbs[itercount]);
                             Application.DoEvents();
                         }
-                        writetrace("Completed the Restore for the database :"+edbname, 1);
+                        writetrace("Completed the Restore for the database :"+databasename, 1);
                         #endregion
                     }
                 }
@@ -466,40 +453,40 @@ namespace WindowsApplication4
             currentRunspace11.Open();
             Pipeline pipelineExc11 = currentRunspace11.CreatePipeline(getMaildatabase1);
             Pipeline publicFolderpipelineExc11 = currentRunspace11.CreatePipeline(getpublicfolderdatabase1);
-            bool litrestatus = false;
+            bool anymounted = false;
             Collection<PSObject> execObjs11 = pipelineExc11.Invoke();
             foreach (PSObject execObj11 in execObjs11)
             {
-                string databasenamme = ((execObj11.Properties["Name"]).Value).ToString();
-                if (restoreddb.Contains(databasenamme))
+                string dbname = ((execObj11.Properties["Name"]).Value).ToString();
+                if (restoreddb.Contains(dbname))
                 {
-                    writetrace(@"Successfully mounted the database ::"+databasenamme, 1);
+                    writetrace(@"Successfully mounted the database ::"+dbname, 1);
                     StreamWriter writer = null;
                     writer = new StreamWriter(Application.StartupPath + @"\IBWIN\mount.txt", true);
 
-                    writer.WriteLine(databasenamme);
+                    writer.WriteLine(dbname);
                     writer.Close();
-                    litrestatus = true;
+                    anymounted = true;
                     
                 }
             }
 
-            Collection<PSObject> PubliFolderobjs1 = publicFolderpipelineExc11.Invoke();
-            foreach (PSObject execObj11 in PubliFolderobjs1)
+            Collection<PSObject> publicFolderObjs1 = publicFolderpipelineExc11.Invoke();
+            foreach (PSObject execObj11 in publicFolderObjs1)
             {
-                string databasenamme = ((execObj11.Properties["Name"]).Value).ToString();
-                if (restoreddb.Contains(databasenamme))
+                string dbname = ((execObj11.Properties["Name"]).Value).ToString();
+                if (restoreddb.Contains(dbname))
                 {
-                    writetrace(@"Successfully mounted the database ::" + databasenamme, 1);
+                    writetrace(@"Successfully mounted the database ::" + dbname, 1);
                     StreamWriter writer = null;
                     writer = new StreamWriter(Application.StartupPath + @"\IBWIN\mount.txt", true);
 
-                    writer.WriteLine(databasenamme);
+                    writer.WriteLine(dbname);
                     writer.Close();
-                    litrestatus = true;
+                    anymounted = true;
                 }
             }
-            if (!litrestatus)
+            if (!anymounted)
             {
 
                 if (!File.Exists(Application.StartupPath + @"\IBWIN\Restorefailure.txt"))
@@ -576,7 +563,7 @@ namespace WindowsApplication4
         /// <param name="value"></param> 1 =service trace 2 = vss dll trace
         void writetrace(string tracecontent,int value)
         {
-            string traceamgr = "";
+            string tracefile = "";
             string tpath="";
             string appsessionlog = "";
 
@@ -596,18 +583,18 @@ namespace WindowsApplication4
             }
             else if (value == 2)
             {
-                traceamgr = Application.StartupPath + @"\IBWIN\ExchangeVSS_Trace.txt";
+                tracefile = Application.StartupPath + @"\IBWIN\ExchangeVSS_Trace.txt";
             }
             else if (value ==3)
             {
-                traceamgr = appsessionlog;
-                if (traceamgr.Length<=0)
+                tracefile = appsessionlog;
+                if (tracefile.Length<=0)
                 {
                     // When IBDetails.ini names no session file, a new timestamped file is created
                     // under IBWIN\Session per call. Because the name includes seconds, separate
                     // calls can land in different files.
                     Directory.CreateDirectory(Application.StartupPath + @"\IBWIN\Session\");
-                    traceamgr = Application.StartupPath + @"\IBWIN\Session\Schedule " + System.DateTime.Today.ToString("MM-dd-yyyy") + " " + System.DateTime.Now.ToString("HH-mm-ss") + ".txt";
+                    tracefile = Application.StartupPath + @"\IBWIN\Session\Schedule " + System.DateTime.Today.ToString("MM-dd-yyyy") + " " + System.DateTime.Now.ToString("HH-mm-ss") + ".txt";
                 }
                 tracecontent = "Information : " + System.DateTime.Today.ToString("MM/dd/yyyy") + " " + System.DateTime.Now.ToString("HH:mm:ss") + " : " + tracecontent;
             }
@@ -630,16 +617,16 @@ namespace WindowsApplication4
                 }
                 else if (value ==3)
                 {
-                    if (!File.Exists(traceamgr))
+                    if (!File.Exists(tracefile))
                     {
-                        using (System.IO.FileStream fs = System.IO.File.Create(traceamgr))
+                        using (System.IO.FileStream fs = System.IO.File.Create(tracefile))
                         {
                             fs.Close();
                         }
                     }
 
                     StreamWriter writer1 = null;
-                    writer1 = new StreamWriter(traceamgr, true, Encoding.Unicode);
+                    writer1 = new StreamWriter(tracefile, true, Encoding.Unicode);
                     writer1.WriteLine(tracecontent);
                     writer1.Close();
                     return;
@@ -647,15 +634,15 @@ namespace WindowsApplication4
             }
             else
             {
-                if (!File.Exists(traceamgr))
+                if (!File.Exists(tracefile))
                 {
-                    using (System.IO.FileStream fs = System.IO.File.Create(traceamgr))
+                    using (System.IO.FileStream fs = System.IO.File.Create(tracefile))
                     {
                         fs.Close();
                     }
                 }
                 StreamWriter writer = null;
-                writer = new StreamWriter(traceamgr, true);
+                writer = new StreamWriter(tracefile, true);
                 writer.WriteLine(tracecontent);
                 writer.Close();
                 return;
@@ -731,8 +718,8 @@ namespace WindowsApplication4
 
                 foreach (PSObject execObj in execObjs)
                 {
-                    string test = ((execObj.Properties["Server"]).Value).ToString(); ;
-                    if (test == Computername)
+                    string dbserver = ((execObj.Properties["Server"]).Value).ToString(); ;
+                    if (dbserver == Computername)
                     {
                         // Recovery databases are left out of the list; public folder databases
                         // have no such filter.
@@ -755,8 +742,8 @@ namespace WindowsApplication4
 
                 foreach (PSObject execObj in execObjs)
                 {
-                    string test1 = ((execObj.Properties["Server"]).Value).ToString();
-                    if (test1 == Computername)
+                    string dbserver = ((execObj.Properties["Server"]).Value).ToString();
+                    if (dbserver == Computername)
                     {
                         DBFilename = (execObj.BaseObject).ToString() + Convert.ToChar(8) + DBFilename;
                     }
@@ -817,13 +804,9 @@ namespace WindowsApplication4
             }
             deletefiles();
             string mailboxservername="";
-            string database;
+            string dbserver;
             string logpath;
-            string Dagmembers = "";
-            string LOGPATH;
-            
-                LOGPATH = Backup_path;
-            
+            string dbname = "";
           
 
 
@@ -885,23 +868,23 @@ namespace WindowsApplication4
             foreach (PSObject execObj in execObjs1)
             {
 
-                database = ((execObj.Properties["Server"]).Value).ToString();
+                dbserver = ((execObj.Properties["Server"]).Value).ToString();
 
-                if (database == mailboxservername)
+                if (dbserver == mailboxservername)
                 {
                     logpath = ((execObj.Properties["LogFolderPath"]).Value).ToString();
-                    Dagmembers = ((execObj.Properties["Name"]).Value).ToString();
+                    dbname = ((execObj.Properties["Name"]).Value).ToString();
                     guid = ((execObj.Properties["GUID"]).Value).ToString();
                     string dbpath = ((execObj.Properties["EdbFilePath"]).Value).ToString();
 
                     // NODB is overwritten on each database and ends as the total count for this
                     // server.
                     WritePrivateProfileString(mailboxservername, "NODB", dbno.ToString(), Backup_path + "ExchBackupINI.ini");
-                    WritePrivateProfileString(Dagmembers, Dagmembers + "->Guid", guid, Backup_path + "ExchBackupINI.ini");
-                    WritePrivateProfileString(Dagmembers, Dagmembers + "->Database File Path", dbpath, Backup_path + "ExchBackupINI.ini");
+                    WritePrivateProfileString(dbname, dbname + "->Guid", guid, Backup_path + "ExchBackupINI.ini");
+                    WritePrivateProfileString(dbname, dbname + "->Database File Path", dbpath, Backup_path + "ExchBackupINI.ini");
                     // A trailing backslash is appended to the log folder path as stored in the
                     // INI.
-                    WritePrivateProfileString(Dagmembers, Dagmembers + "->Database LogFolder Path", logpath + "\\", Backup_path + "ExchBackupINI.ini");
+                    WritePrivateProfileString(dbname, dbname + "->Database LogFolder Path", logpath + "\\", Backup_path + "ExchBackupINI.ini");
                     dbno++;
 
                     // This field is shared state; exchange_database overwrites it per database
@@ -912,7 +895,7 @@ namespace WindowsApplication4
 
                     // Hashtable.Add throws if two databases share a name. The value is split back
                     // on char 8 in exchange_database as dbpath, logpath and prefix.
-                    datainfo.Add(Dagmembers, dbpath + Convert.ToChar(8)  + logpath + Convert.ToChar(8) + logprefix);
+                    datainfo.Add(dbname, dbpath + Convert.ToChar(8)  + logpath + Convert.ToChar(8) + logprefix);
                     // FOR MULTIPLE EDB FILE WHERE .EDB, .LOG RESIDE IN DIFFERENT DRIVES 
 
                     if (!volumes.Contains(dbpath.Substring(0,2)))
@@ -933,24 +916,24 @@ namespace WindowsApplication4
             Collection<PSObject> execObjs2 = pipelineMail1.Invoke();
             foreach (PSObject execObj in execObjs2)
             {
-                database = ((execObj.Properties["Server"]).Value).ToString();
+                dbserver = ((execObj.Properties["Server"]).Value).ToString();
 
-                if (database == mailboxservername)
+                if (dbserver == mailboxservername)
                 {
                     logpath = ((execObj.Properties["LogFolderPath"]).Value).ToString();
-                    Dagmembers = ((execObj.Properties["Name"]).Value).ToString();
+                    dbname = ((execObj.Properties["Name"]).Value).ToString();
                     guid = ((execObj.Properties["GUID"]).Value).ToString();
                     string dbpath = ((execObj.Properties["EdbFilePath"]).Value).ToString();
                     
 
                     WritePrivateProfileString(mailboxservername, "NODB", dbno.ToString(), Backup_path + "ExchBackupINI.ini");
-                    WritePrivateProfileString(Dagmembers, Dagmembers + "->Guid", guid, Backup_path + "ExchBackupINI.ini");
-                    WritePrivateProfileString(Dagmembers, Dagmembers + "->Database File Path", dbpath, Backup_path + "ExchBackupINI.ini");
-                    WritePrivateProfileString(Dagmembers, Dagmembers + "->Database LogFolder Path", logpath + "\\", Backup_path + "ExchBackupINI.ini");
+                    WritePrivateProfileString(dbname, dbname + "->Guid", guid, Backup_path + "ExchBackupINI.ini");
+                    WritePrivateProfileString(dbname, dbname + "->Database File Path", dbpath, Backup_path + "ExchBackupINI.ini");
+                    WritePrivateProfileString(dbname, dbname + "->Database LogFolder Path", logpath + "\\", Backup_path + "ExchBackupINI.ini");
                     dbno++;
                     logprefix = ((execObj.Properties["LogFilePrefix"]).Value).ToString();
 
-                    datainfo.Add(Dagmembers, dbpath + Convert.ToChar(8)  + logpath + Convert.ToChar(8) + logprefix);
+                    datainfo.Add(dbname, dbpath + Convert.ToChar(8)  + logpath + Convert.ToChar(8) + logprefix);
 
                     if (!volumes.Contains(dbpath.Substring(0, 2)))
                     {
@@ -993,32 +976,32 @@ namespace WindowsApplication4
         /// get the free space to create a shadow copy
         /// </summary>
         /// <returns></returns>
-        string GetDiskExposerure()
+        string GetDiskExposure()
         {
             String driveletter = "";
-            ArrayList drivechcker = new ArrayList();
+            ArrayList freedrives = new ArrayList();
             // Codes 67 to 89 are the letters 'C' to 'Y'. Letters already used by a drive are
-            // removed, and the first free one is returned. If all are taken, drivechcker[0]
+            // removed, and the first free one is returned. If all are taken, freedrives[0]
             // throws.
             for (int k = 67; k < 90; k++)
             {
-                drivechcker.Add(k.ToString());
+                freedrives.Add(k.ToString());
             }
             DriveInfo[] allDrives = System.IO.DriveInfo.GetDrives();
             foreach (DriveInfo d in allDrives)
             {
                 String tochar = d.ToString();
                 char ch = tochar[0];
-                int clock=Convert.ToInt32(ch);
+                int code=Convert.ToInt32(ch);
 
-                bool drivestatus = drivechcker.Contains(clock.ToString());
+                bool drivestatus = freedrives.Contains(code.ToString());
                 if (drivestatus)
                 {
-                    drivechcker.Remove(clock.ToString());
+                    freedrives.Remove(code.ToString());
                 }
             }
 
-            driveletter = char.ConvertFromUtf32(Convert.ToInt32(drivechcker[0]));
+            driveletter = char.ConvertFromUtf32(Convert.ToInt32(freedrives[0]));
 
             // Every letter handed out is remembered, so CreateEndShadowScript can emit one delete
             // command per exposed letter.
@@ -1048,7 +1031,7 @@ namespace WindowsApplication4
             // Takes the root of the drive the program runs from, for example "C:\" plus "IBVSS"
             // gives "C:\IBVSS". The metadata cab and vssdisk.cmd are written there and deleted by
             // deletefiles.
-            windowsDrive = Application.StartupPath.ToString().Substring(0, 3) + "IBVSS";
+            windowsDrive = Application.StartupPath.Substring(0, 3) + "IBVSS";
             dsh = dsh + "set metadata " + windowsDrive + "\\ib-data.cab" + "\r\n";
 
             dsh = dsh + GetWriters() + "\r\n";
@@ -1130,10 +1113,9 @@ namespace WindowsApplication4
         /// <returns></returns>
         string GetWriters()
         {
-            string exlcludewritersstr = "";
             string optionsstr = "";
-            string file = @"Writer Id:";
-            string tempstr = @"Writer name:";
+            string idlabel = @"Writer Id:";
+            string namelabel = @"Writer name:";
 
             ProcessStartInfo vssadmindiskshadow = new ProcessStartInfo(Environment.SystemDirectory + "\\vssadmin.exe", "list writers");
             vssadmindiskshadow.UseShellExecute = false;
@@ -1151,28 +1133,26 @@ namespace WindowsApplication4
 
             for (int i = 0; i < words.Length; i++)
             {
-                if (words[i].Contains(tempstr))
+                if (words[i].Contains(namelabel))
                 {
 
                     // Assumes the vssadmin layout where a "Writer Id:" line follows each "Writer
                     // name:" line. The +2 skips the separator after the label, and the +4 skips
                     // the indentation and separator before the ID. Only the Exchange writer is
                     // verified; every other writer is excluded from the backup.
-                    if (words[i].Substring(tempstr.Length + 2).Contains("Microsoft Exchange Writer"))
+                    if (words[i].Substring(namelabel.Length + 2).Contains("Microsoft Exchange Writer"))
                         {
                             // words[i + 1] throws if a name line is the last line of the output.
-                            optionsstr = optionsstr + "writer verify " + words[i + 1].Substring(file.Length + 4) + "\r\n";
+                            optionsstr = optionsstr + "writer verify " + words[i + 1].Substring(idlabel.Length + 4) + "\r\n";
                         }
                         else
                         {
-                            optionsstr = optionsstr + "writer exclude " + words[i + 1].Substring(file.Length + 4) + "\r\n";
+                            optionsstr = optionsstr + "writer exclude " + words[i + 1].Substring(idlabel.Length + 4) + "\r\n";
                         }
                    }
                 }
 
-                exlcludewritersstr = optionsstr;
-
-            return exlcludewritersstr;
+            return optionsstr;
         }
 
         
@@ -1212,8 +1192,8 @@ namespace WindowsApplication4
 
 
             }
-            Collection<PSObject> PubliFolderobjs = publicFolderpipelineExc.Invoke();
-            foreach (PSObject execObj in PubliFolderobjs)
+            Collection<PSObject> publicFolderObjs = publicFolderpipelineExc.Invoke();
+            foreach (PSObject execObj in publicFolderObjs)
             {
                 cdb = ((execObj.Properties["Name"]).Value).ToString();
                 mountdb.Add(cdb);
@@ -1226,20 +1206,14 @@ namespace WindowsApplication4
         {
             string snapvol = "";
             string dbname = "";
-            string dbanme1 = "";
-            string logsourcepathN = "";
-            string logsourcepathT = "";
+            string edbsourcepath = "";
 
             int flag = 1;
-            string exchsubkey = "";
-            string tempdbpath = "";
-            string templogpath = "";
-            string val="";
-            string val1 = "";
+            string logfolder = "";
+            string shadowdevices="";
+            string dbinfo = "";
             string tempstr = "";
             
-
-            exchsubkey = Backup_path;
 
             mount_databases();
             // mountdb is filled from the live server state. With no mounted database, no shadow
@@ -1250,7 +1224,7 @@ namespace WindowsApplication4
                 writetrace(@"Unable to perform the Backup: Reason:: Databases are dismounted", 3);
                 return false;
             }
-            string script = CreateDiskShadowScript(exchsubkey,snapvol,scrippath);
+            string script = CreateDiskShadowScript(Backup_path,snapvol,scrippath);
             StreamWriter vssdiskscript = new StreamWriter(scrippath +"VSS_Script.dsh");
             vssdiskscript.Write(script);
             vssdiskscript.Close();
@@ -1316,7 +1290,7 @@ namespace WindowsApplication4
                     // \\?\GLOBALROOT\Device\HarddiskVolumeShadowCopy5" adds
                     // "\b\\?\GLOBALROOT\Device\HarddiskVolumeShadowCopy5". The +3 skips the
                     // characters between the label and the device path.
-                    val = val + Convert.ToChar(8) + cmdline.Substring(droutput.Length + 3);//disk drive
+                    shadowdevices = shadowdevices + Convert.ToChar(8) + cmdline.Substring(droutput.Length + 3);//disk drive
                 }
                 // This line is read as the point where diskshadow has listed all new shadow
                 // copies. Reading stops here while diskshadow is still running, blocked in the
@@ -1366,11 +1340,11 @@ namespace WindowsApplication4
                     // others are logged as dismounted and skipped without counting toward flag.
                     if (mountdb.Contains(dataitems[i]))
                     {
-                        dbanme1 = dataitems[i];
+                        dbname = dataitems[i];
                         // datainfo only has entries for databases on this server. A listed name
                         // without an entry gives null here, and ToString throws.
-                        val1 = datainfo[dataitems[i]].ToString() ;
-                        string[] bits = val1.Split(Convert.ToChar(8));
+                        dbinfo = datainfo[dataitems[i]].ToString() ;
+                        string[] bits = dbinfo.Split(Convert.ToChar(8));
                         // The datainfo value has the form "edbpath\blogpath\bprefix". Substring(2)
                         // drops the drive letter and colon from the EDB path, so "E:\DB1\DB1.edb"
                         // becomes "\DB1\DB1.edb". That relative part is then appended to each
@@ -1379,14 +1353,14 @@ namespace WindowsApplication4
                         // Substring(3) drops "X:\" from the log folder, so "F:\DB1\Logs" becomes
                         // "DB1\Logs". Unlike snapvol, this keeps no leading backslash, so callers
                         // join it with an explicit "\\".
-                        tempdbpath = bits[1].Substring(3);
+                        logfolder = bits[1].Substring(3);
                         logprefix=bits[2];
 
                         #region( Add VSS drive based on log file Path )
-                             string temppart="";
-                             string temppart1 = "";
+                             string logdevice="";
+                             string edbdevice = "";
 
-                             string[] temppaths = val.Split(Convert.ToChar(8));
+                             string[] temppaths = shadowdevices.Split(Convert.ToChar(8));
 
                              for (int l = 0; l < temppaths.Length; l++)
                              {
@@ -1394,17 +1368,17 @@ namespace WindowsApplication4
                                  {
 
                                      // Each shadow copy device covers a single volume. This loop
-                                     // picks the device that holds the log folder (temppart) and
-                                     // the one that holds the EDB file (temppart1); these differ
+                                     // picks the device that holds the log folder (logdevice) and
+                                     // the one that holds the EDB file (edbdevice); these differ
                                      // when the database and its logs are on different drives. If
                                      // nothing matches, both stay empty.
-                                     if (Directoryexists(temppaths[l] + "\\"+ tempdbpath) )
+                                     if (Directoryexists(temppaths[l] + "\\"+ logfolder) )
                                      {
-                                         temppart= temppaths[l];
+                                         logdevice= temppaths[l];
                                      }
                                      if (Filexists(temppaths[l] + snapvol))
                                      {
-                                         temppart1 = temppaths[l];
+                                         edbdevice = temppaths[l];
 
                                      }
 
@@ -1413,20 +1387,17 @@ namespace WindowsApplication4
 
                         #endregion
 
-                        logsourcepathN = temppart1 + snapvol;
-
-                        logsourcepathT = logsourcepathN;
+                        edbsourcepath = edbdevice + snapvol;
 
                         WritePrivateProfileString("SPLITFILEINFO", "SplitFiles", "yes", Backup_path + "ExchBackupINI.ini");
                         // flag counts backed-up databases from 1, giving keys DB1, DB2 and so on.
                         // NODB is rewritten each time and ends as the final count. Restore reads
                         // ExchBackupINI.ini from the backup folder.
-                        WritePrivateProfileString("BACKEDUP Databases", "DB" + flag, dbanme1, Backup_path + "ExchBackupINI.ini");
+                        WritePrivateProfileString("BACKEDUP Databases", "DB" + flag, dbname, Backup_path + "ExchBackupINI.ini");
                         WritePrivateProfileString("BACKEDUP Databases", "NODB", flag.ToString(), Backup_path + "ExchBackupINI.ini");
                         WritePrivateProfileString("SPLITFILEINFO", "SplitFiles", "yes", Backup_path + "ExchBackupINI.ini");
                        
-                        char[] foldername = new char[256];
-                        foldername = (Backup_path + "\0").ToCharArray();
+                        char[] foldername = (Backup_path + "\0").ToCharArray();
 
                         
                         writetrace(@"Started the backup of database :"+dataitems[i],1);
@@ -1437,7 +1408,7 @@ namespace WindowsApplication4
                         {
                             // The EDB is read from the shadow copy (device path plus relative file
                             // path), not from the live volume.
-                            DoEdbBackup(0, logsourcepathT.ToString(), foldername, true);
+                            DoEdbBackup(0, edbsourcepath, foldername, true);
 
                             if (Checkforcancel())
                             {
@@ -1484,11 +1455,11 @@ namespace WindowsApplication4
                         string destpath = "";
                         bool cancelstatus=false;
                             sourcepath = "";
-                            sourcepath = temppart + "\\" + tempdbpath;
+                            sourcepath = logdevice + "\\" + logfolder;
 
                           
                             destpath = "";
-                            destpath = Backup_path + dbanme1 + "\\";
+                            destpath = Backup_path + dbname + "\\";
 
                             cancelstatus = Checkforcancel();
 
@@ -1499,31 +1470,25 @@ namespace WindowsApplication4
                                 if ((Directoryexists(sourcepath)))
                                 {
                                
-                                    char[] source = new char[256];
-                            
-                                    source = (sourcepath + "\0").ToCharArray();
+                                    char[] source = (sourcepath + "\0").ToCharArray();
                                     
-                                    char[] destination = new char[256];
-                                    destination = (destpath + "\0").ToCharArray();
-                                    char[] chkfile = new char[256];
+                                    char[] destination = (destpath + "\0").ToCharArray();
 
-                                    string chkpath = Geteseutillogpath(sourcepath + "\\" + logprefix + ".chk");
+                                    string checkpointline = Geteseutillogpath(sourcepath + "\\" + logprefix + ".chk");
 
                                     // eseutil /mk prints a line such as "      Checkpoint:
                                     // (0x1A,8,16)". The text between "0x" and the first comma,
                                     // here "1A", becomes the last part of the checkpoint argument.
                                     // If Geteseutillogpath returns "", IndexOf yields -1 and
                                     // Substring throws.
-                                    int start= chkpath.IndexOf("0x");
-                                    int end= chkpath.IndexOf(",");
+                                    int start= checkpointline.IndexOf("0x");
+                                    int end= checkpointline.IndexOf(",");
 
-                                    string chkpath1= chkpath.Substring(start,end-start);
-                                    chkpath1 = chkpath1.Substring(2);
-                                    string chkfile1 = "";
+                                    string generation= checkpointline.Substring(start,end-start);
+                                    generation = generation.Substring(2);
                                     // Example: database "DB1" with prefix "E00" and checkpoint
                                     // generation "1A" gives "DB1\E00\1A".
-                                    chkfile1 = dbanme1 + "\\" + logprefix + "\\" + chkpath1;
-                                    chkfile = (chkfile1 + "\0").ToCharArray();
+                                    char[] chkfile = (dbname + "\\" + logprefix + "\\" + generation + "\0").ToCharArray();
                                     writetrace(@"Entered the logbackup for database from VSS :" + dataitems[i], 2);
                                     try
                                     {
@@ -1565,19 +1530,17 @@ namespace WindowsApplication4
 
                               
                                 
-                                string data2 = logprefix + "\\" + dbanme1;
+                                string chkprefix = logprefix + "\\" + dbname;
                                
                                     Application.DoEvents();
                                     // The checkpoint file is copied separately after the logs,
                                     // using the "prefix\database" argument, for example "E00\DB1".
                                     if (Filexists(sourcepath+"\\"+logprefix + ".chk"))
                                     {
-                                        string sss = "";
-                                        sss = sourcepath + "\\";
                                         writetrace(@"Entered checkfilebackup for the  :" + dataitems[i], 2);
 
                                         // 2010 is passed as the version argument.
-                                        DoCheckFileBackup((sss + "\0").ToCharArray(), (destpath + "\0").ToCharArray(), (data2 + "\0").ToCharArray(), 2010);
+                                        DoCheckFileBackup((sourcepath + "\\" + "\0").ToCharArray(), (destpath + "\0").ToCharArray(), (chkprefix + "\0").ToCharArray(), 2010);
                                        
                                         writetrace(@"Exit from the checkfilebackup for the database  :" + dataitems[i], 2);
                                         
@@ -1603,8 +1566,8 @@ namespace WindowsApplication4
                     }
                     else
                     {
-                        writetrace(@"Unable to Perform the backup for database :" + dataitems[i].ToString() + " Reason :: Database dismounted",1);
-                        writetrace(@"Unable to Perform the backup for database :" + dataitems[i].ToString() + " Reason :: Database dismounted", 3);
+                        writetrace(@"Unable to Perform the backup for database :" + dataitems[i] + " Reason :: Database dismounted",1);
+                        writetrace(@"Unable to Perform the backup for database :" + dataitems[i] + " Reason :: Database dismounted", 3);
                         
                     }
                 }
@@ -1635,10 +1598,10 @@ namespace WindowsApplication4
             }
             // The metadata cab written by "set metadata" is moved into the backup folder.
             // ExchangeRestore copies it back before running "load metadata".
-            if (File.Exists(Application.StartupPath.ToString().Substring(0, 3)+ "IBVSS" + @"\ib-data.cab"))
+            if (File.Exists(Application.StartupPath.Substring(0, 3)+ "IBVSS" + @"\ib-data.cab"))
             {
-                File.Copy(Application.StartupPath.ToString().Substring(0, 3) + "IBVSS" + @"\ib-data.cab", Backup_path +"ib-data.cab",true);
-                File.Delete(Application.StartupPath.ToString().Substring(0, 3) + "IBVSS" + @"\ib-data.cab");
+                File.Copy(Application.StartupPath.Substring(0, 3) + "IBVSS" + @"\ib-data.cab", Backup_path +"ib-data.cab",true);
+                File.Delete(Application.StartupPath.Substring(0, 3) + "IBVSS" + @"\ib-data.cab");
             }
             try
             {
@@ -1765,7 +1728,7 @@ namespace WindowsApplication4
             eseinfo.CreateNoWindow = true;
             eseinfo.RedirectStandardOutput = true;
 
-            string but1 = "      Checkpoint: (";
+            string checkpointlabel = "      Checkpoint: (";
             // Returns the checkpoint line unchanged once eseutil has ended; if the line never
             // appears, "" is returned.
             Process process = System.Diagnostics.Process.Start(eseinfo);
@@ -1783,7 +1746,7 @@ namespace WindowsApplication4
                     value = "5";
                 }
 
-                if (cmdline != null && cmdline.Contains(but1))
+                if (cmdline != null && cmdline.Contains(checkpointlabel))
                 {
                     checkpoint = cmdline;
                     value = "5";
@@ -1846,9 +1809,9 @@ namespace WindowsApplication4
                 {
                     File.Delete(Application.StartupPath + "\\IBWIN\\VSS_Script.dsh");
                 }
-                if (Directory.Exists(Application.StartupPath.ToString().Substring(0, 3) + "IBVSS"))
+                if (Directory.Exists(Application.StartupPath.Substring(0, 3) + "IBVSS"))
                 {
-                    Directory.Delete(Application.StartupPath.ToString().Substring(0, 3) + "IBVSS",true);
+                    Directory.Delete(Application.StartupPath.Substring(0, 3) + "IBVSS",true);
                 }
             }
             catch(Exception ss)
