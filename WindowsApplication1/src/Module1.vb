@@ -98,28 +98,8 @@ EXH:
     Public Function DoExchangeBack(ByVal sStorageGp As String, ByVal sDatabaseName As String, ByVal sBkupPath As String, Optional ByVal bRelease As Boolean = False) As Long
         On Error GoTo EXH
         Dim BkupExchange As Long
-        Dim sExchVersion As Object
+        Dim sExchVersion As String
         Dim lExchVersion As Long
-        Dim sTmpExchangeServerName1 As String
-        Dim sTmpExchangeAnnotationName1 As String
-        Dim sTmpStorageGp1 As String
-        Dim sTmpDatabaseName1 As String
-        Dim sTmpBkupPath1 As String
-        Dim sTmpTraceFileName1 As String
-        Dim sTmpLogFileName1 As String
-        Dim sTmpErrorFileName1 As String
-        Dim sTmpStatusFileName1 As String
-
-        Dim sTmpExchangeServerName As String
-        Dim sTmpExchangeAnnotationName As String
-        Dim sTmpStorageGp As String
-        Dim sTmpDatabaseName As String
-        Dim sTmpBkupPath As String
-        Dim sTmpTraceFileName As String
-        Dim sTmpLogFileName As String
-        Dim sTmpErrorFileName As String
-        Dim sTmpStatusFileName As String
-
         Dim iExchangeVersion As Long
         Dim iValue As Long
 
@@ -141,27 +121,9 @@ EXH:
 
         ' Both branches pass the same trimmed names; only the version argument differs.
         If lExchVersion = 2007 Then
-            sTmpExchangeServerName = Trim(sExchangeServerName)
-            sTmpExchangeAnnotationName = Trim(sExchangeAnnotationName)
-            sTmpStorageGp = sStorageGp
-            sTmpDatabaseName = sDatabaseName
-            sTmpBkupPath = sBkupPath
-            sTmpErrorFileName = sErrorFileName
-            sTmpLogFileName = sLogFileName
-            sTmpStatusFileName = sStatusFileName
-            sTmpTraceFileName = sTraceFileName
-            BkupExchange = DOBACKUP(sTmpExchangeServerName, sTmpExchangeAnnotationName, sTmpStorageGp, sTmpDatabaseName, sTmpBkupPath, sTmpTraceFileName, sTmpLogFileName, sTmpErrorFileName, sTmpStatusFileName, lExchVersion)
+            BkupExchange = DOBACKUP(Trim(sExchangeServerName), Trim(sExchangeAnnotationName), sStorageGp, sDatabaseName, sBkupPath, sTraceFileName, sLogFileName, sErrorFileName, sStatusFileName, lExchVersion)
         Else
-            sTmpStorageGp1 = sStorageGp
-            sTmpDatabaseName1 = sDatabaseName
-            sTmpBkupPath1 = sBkupPath
-            sTmpErrorFileName1 = sErrorFileName
-            sTmpLogFileName1 = sLogFileName
-            sTmpTraceFileName1 = sTraceFileName
-            sTmpStatusFileName1 = sStatusFileName
-            sTmpExchangeAnnotationName1 = Trim(sExchangeAnnotationName)
-            sTmpExchangeServerName1 = Trim(sExchangeServerName)
-            BkupExchange = DOBACKUP(sTmpExchangeServerName1, sTmpExchangeAnnotationName1, sTmpStorageGp1, sTmpDatabaseName1, sTmpBkupPath1, sTmpTraceFileName1, sTmpLogFileName1, sTmpErrorFileName1, sTmpStatusFileName1, 0)
+            BkupExchange = DOBACKUP(Trim(sExchangeServerName), Trim(sExchangeAnnotationName), sStorageGp, sDatabaseName, sBkupPath, sTraceFileName, sLogFileName, sErrorFileName, sStatusFileName, 0)
         End If
         DoExchangeBack = BkupExchange
         Exit Function
@@ -248,7 +210,6 @@ ExchBkpReleaseDLLErr:
         Dim wszDatabasenames As String
         Dim tmpDatabaseName1() As String
         Dim sTmpPath As String
-        sTmpPath = New String(Chr(32), 256)
         sTmpPath = System.AppDomain.CurrentDomain.BaseDirectory & "ExchTreeInfo.ini"
         FillExchangeTreeview = True
         sExchangeServerName = ""
@@ -404,7 +365,7 @@ EXH:
         Dim sLine As String
         Dim sString() As String
         Dim iExchVersion As Long
-        Dim sExchVersion As Object
+        Dim sExchVersion As String
         EXchangetoLocaldisk = 1
 
         Dim iFailCount As Long
